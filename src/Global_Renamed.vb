@@ -36,6 +36,14 @@ Module Global_Renamed
     Private Declare Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As Integer
     Private Declare Function ShowWindow Lib "user32" (ByVal hWnd As Integer, ByVal nCmdShow As Integer) As Integer
 
+    Public Function Initialize(ByVal myFrmPrintPDF As frmPrintPDF) As Boolean
+        Return myFrmPrintPDF.InitializePDFs()
+    End Function
+
+    Public Function StartPrinting(ByVal myFrmPrintPDF As frmPrintPDF) As Boolean
+        Return myFrmPrintPDF.StartPrintingPDFs()
+    End Function
+
     Public Function FinishPrinting(ByVal myFrmPrintPDF As frmPrintPDF) As Boolean
         Return myFrmPrintPDF.FinishPrintingPDFs()
     End Function
@@ -259,6 +267,21 @@ Err_Main:
         myLog = Nothing
     End Sub
 
+    ''' <summary>
+    ''' Deletes the file when it is there; a missing file is no error.
+    ''' </summary>
+    Public Sub MyDeleteFile(ByVal fileName As String)
+        Dim functionName As String
+        Dim msg As String
+
+        If File.Exists(fileName) Then
+            File.Delete(fileName)
+            functionName = "MyDeleteFile"
+            msg = "Deleted file " & fileName
+            WriteToLog(functionName, msg)
+        End If
+    End Sub
+
     Public Function YSUtil_GetAppDataFolder() As String
         Dim retVal As String
 
@@ -340,6 +363,25 @@ Err_FetchPageSettings:
 Err_FetchPrinterSettings:
         Dim z As String = "Error occurred at line " & errNum & ".  Reason: " & Err.Description 'Get the last error message
         YSUtil_MsgBox(z, MsgBoxStyle.OkCancel, m_section & ".FetchPrinterSettings")
+        Return retVal
+    End Function
+
+    ''' <summary>
+    ''' A PrintDocument for the print forms, with the settings of FetchPrinterSettings and
+    ''' FetchPageSettings where they give any.
+    ''' </summary>
+    Public Function NewPrintDocument(ByVal documentName As String) As PrintDocument
+        Dim retVal As New PrintDocument
+        Dim myPrinterSettings As PrinterSettings = FetchPrinterSettings()
+        Dim myPageSettings As PageSettings = FetchPageSettings()
+
+        retVal.DocumentName = documentName
+        If Not myPrinterSettings Is Nothing Then
+            retVal.PrinterSettings = myPrinterSettings
+        End If
+        If Not myPageSettings Is Nothing Then
+            retVal.DefaultPageSettings = myPageSettings
+        End If
         Return retVal
     End Function
 
