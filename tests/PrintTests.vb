@@ -37,7 +37,7 @@ Public Class PrintTests
     End Sub
 
     <Fact>
-    Public Sub SavedPageSettingsArePrintedWith()
+    Public Sub PrintingUsesThePageSettingsSavedInTheAppDataFolder()
         Dim folder As String = NewFolder()
         File.WriteAllText(folder & "PageSettings.xml", "<?xml version=""1.0""?><PageSettings><Landscape>true</Landscape></PageSettings>")
         File.WriteAllText(folder & "page.html", "<p>Sideways</p>")

@@ -31,13 +31,13 @@ Public Class SearchTests
     End Sub
 
     <Fact>
-    Public Sub PerformOcrFindsAKeywordInThePdfText()
+    Public Sub PerformOcrWritesTheFirstKeywordFoundInThePdfTextWhateverItsCase()
         Dim folder As String = NewFolder()
         Dim pdf As String = CopyOfTwoPagePdf(folder, "a.pdf")
 
-        Dim keywordFile As String = Search(folder, pdf, "zebra::total")
+        Dim keywordFile As String = Search(folder, pdf, "zebra::TOTAL::invoice")
 
-        Assert.Equal({"a.pdf", "total"}, File.ReadAllLines(keywordFile))
+        Assert.Equal({"a.pdf", "TOTAL"}, File.ReadAllLines(keywordFile))
         Assert.False(File.Exists(pdf))
         Assert.Equal("100", Setting(folder, "OCRProgress"))
         File.Delete(keywordFile)
@@ -54,16 +54,6 @@ Public Class SearchTests
         Assert.Contains("DocumentProgress" & vbTab & "OCRProgress: 100; ProgressIsValid: True", LogOf(folder))
         Assert.Equal("100", Setting(folder, "OCRProgress"))
         Assert.Empty(Directory.GetFiles(folder, "*.png*"))
-        File.Delete(keywordFile)
-    End Sub
-
-    <Fact>
-    Public Sub MatchingIgnoresCaseAndOnlyTheFirstMatchIsWritten()
-        Dim folder As String = NewFolder()
-
-        Dim keywordFile As String = Search(folder, CopyOfTwoPagePdf(folder, "a.pdf"), "TOTAL::invoice")
-
-        Assert.Equal({"a.pdf", "TOTAL"}, File.ReadAllLines(keywordFile))
         File.Delete(keywordFile)
     End Sub
 
