@@ -56,11 +56,16 @@ Namespace Atalasoft.Imaging
             encoder.Write({Me}, fileName)
         End Sub
 
+        ''' <summary>Writes the page as a PNG, for ImageMagick to read.</summary>
+        Friend Sub SavePng(ByVal fileName As String)
+            m_bitmap.Save(fileName, ImageFormat.Png)
+        End Sub
+
         ''' <summary>Runs ImageMagick's convert on this page with the given arguments and returns the result.</summary>
         Friend Function Convert(ByVal ParamArray arguments() As String) As AtalaImage
             Dim folder As String = NewTempFolder()
             Try
-                m_bitmap.Save(Path.Combine(folder, "in.png"), ImageFormat.Png)
+                SavePng(Path.Combine(folder, "in.png"))
                 Run("convert", {Path.Combine(folder, "in.png")}.Concat(arguments).Concat({Path.Combine(folder, "out.png")}).ToArray())
                 Return New AtalaImage(LoadBitmap(Path.Combine(folder, "out.png")), Resolution)
             Finally
@@ -166,9 +171,7 @@ Namespace Atalasoft.Imaging.Codec
                 Dim arguments As New List(Of String) From {"-units", "PixelsPerInch"}
                 For index As Integer = 0 To pages.Count - 1
                     Dim page As String = Path.Combine(folder, index & ".png")
-                    Using picture As Bitmap = pages(index).ToBitmap()
-                        picture.Save(page, ImageFormat.Png)
-                    End Using
+                    pages(index).SavePng(page)
                     arguments.AddRange({"-density", pages(index).Resolution.X & "x" & pages(index).Resolution.Y, page})
                 Next
                 arguments.AddRange({"-alpha", "remove", "-compress", Compression.ToString(), fileName})
