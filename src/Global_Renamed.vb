@@ -857,6 +857,9 @@ Err_ExtractPDFText:
         Dim z As String = "Error occurred at line " & errNum & ".  Reason: " & Err.Description 'Get the last error message
         YSUtil_MsgBox(z, MsgBoxStyle.OkCancel, m_section & ".PrintHelperEx.ExtractPDFText")
         Err.Clear() 'Clear the error
+        If Not FileStream Is Nothing Then
+            FileStream.Close()
+        End If
         Return foundKeywordList
     End Function
 
