@@ -638,7 +638,7 @@ Err_ConvertToTiffEx:
                     inputDocument = Nothing
 
                     errNum = 74
-                    fileNameWOExt = Path.GetExtension(analyzeFileName)
+                    fileNameWOExt = Path.GetExtension(myTempFullPath)
                     workspace = myTempFullPath.Replace(fileNameWOExt, ".txt")
                     ' Now holds the input's file name with its extension, which is written as the
                     ' first line of the keyword file.
