@@ -1,4 +1,4 @@
-''' <summary>Printing a PDF, an image and HTML, XML or MHT (PLAN.md jobs 4 to 6 and 8), read off the printed PDF.</summary>
+''' <summary>Printing a PDF, an image and HTML, XML or MHT, read off the printed PDF.</summary>
 Public Class PrintTests
     <Fact>
     Public Sub APdfPrintsEachPageOnItsOwnSheet()

@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>The request itself (PLAN.md job 7).</summary>
+''' <summary>The request itself.</summary>
 Public Class RequestTests
     <Theory>
     <InlineData("request.xml", False)>

@@ -1,4 +1,4 @@
-''' <summary>Convert and PerformOCR (PLAN.md jobs 1 to 3), and the keyword rules they rest on.</summary>
+''' <summary>Convert and PerformOCR, and the keyword rules they rest on.</summary>
 Public Class SearchTests
     Private Shared Function KeywordFileOf(ByVal folder As String) As String
         Return Path.GetTempPath() & SectionOf(folder) & ".txt"
