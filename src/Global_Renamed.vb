@@ -496,7 +496,7 @@ Err_ConvertToTiffEx:
         Dim keywordArr() As String
         Dim iLoop As Integer
         Dim errNum As Integer
-        Dim fileNameWOExt As String
+        Dim inputFileName As String
         Dim inputDocument As Atalasoft.Imaging.Workspace
         Dim analyzeRecord As System.IO.StreamWriter
         Dim origTextFileName As String
@@ -506,24 +506,24 @@ Err_ConvertToTiffEx:
         Dim unsharp As Atalasoft.Imaging.ImageProcessing.Filters.UnsharpMaskCommand
         Dim ResampleCmd As Atalasoft.Imaging.ImageProcessing.ResampleColormappedToRgbCommand
         Dim tmpErrMessage As String
-        Dim workspace As String
-        Dim pdfDoc As PdfDecoder
+        Dim textFileName As String
+        Dim decPDF As PdfDecoder
         Dim functionName As String
         Dim msg As String
 
         Try
             retVal = ""
-            pdfDoc = Nothing
+            decPDF = Nothing
 
             functionName = "ConvertToText"
             msg = "Working on " & myTempFullPath
             WriteToLog(functionName, msg)
 
-            pdfDoc = New PdfDecoder
+            decPDF = New PdfDecoder
             ' 200 dpi is the rendering resolution used when a PDF is opened in the Workspace for
             ' OCR.
-            pdfDoc.Resolution = 200
-            Atalasoft.Imaging.Codec.RegisteredDecoders.Decoders.Add(pdfDoc)
+            decPDF.Resolution = 200
+            Atalasoft.Imaging.Codec.RegisteredDecoders.Decoders.Add(decPDF)
 
             functionName = "ConvertToText"
             msg = "Added PDF Decoder"
@@ -638,22 +638,21 @@ Err_ConvertToTiffEx:
                     inputDocument = Nothing
 
                     errNum = 74
-                    fileNameWOExt = Path.GetExtension(myTempFullPath)
-                    workspace = myTempFullPath.Replace(fileNameWOExt, ".txt")
-                    ' Now holds the input's file name with its extension, which is written as the
-                    ' first line of the keyword file.
-                    fileNameWOExt = Path.GetFileName(myTempFullPath)
+                    textFileName = myTempFullPath.Replace(Path.GetExtension(myTempFullPath), ".txt")
+                    ' The input's file name with its extension is written as the first line of the
+                    ' keyword file.
+                    inputFileName = Path.GetFileName(myTempFullPath)
 
                     errNum = 76
                     Dim sourceImageSource As New Atalasoft.Imaging.FileSystemImageSource(analyzeFileName, True)
                     errNum = 78
                     ' OCR runs on the saved processed TIFF, not on the pages in memory, and writes
-                    ' plain text to the path held in workspace.
-                    m_ocrEngine.Translate(sourceImageSource, ocrFormat, workspace)
+                    ' plain text to the path held in textFileName.
+                    m_ocrEngine.Translate(sourceImageSource, ocrFormat, textFileName)
 
                     Dim analyzeFile As System.IO.StreamReader
                     errNum = 80
-                    analyzeFile = New System.IO.StreamReader(workspace)
+                    analyzeFile = New System.IO.StreamReader(textFileName)
                     mySearchLine = analyzeFile.ReadToEnd()
 
                     functionName = "ConvertToText"
@@ -694,7 +693,7 @@ Err_ConvertToTiffEx:
                                 ' This is reached only when the file is absent, so append mode
                                 ' here creates the file.
                                 analyzeRecord = New System.IO.StreamWriter(origTextFileName, True)
-                                analyzeRecord.WriteLine(fileNameWOExt)
+                                analyzeRecord.WriteLine(inputFileName)
                                 analyzeRecord.WriteLine(myKeyword)
                                 analyzeRecord.Flush()
                                 analyzeRecord.Close()
@@ -720,11 +719,11 @@ Err_ConvertToTiffEx:
                     sourceImageSource.Dispose()
                     sourceImageSource = Nothing
 
-                    If Not pdfDoc Is Nothing Then
-                        pdfDoc.Dispose()
+                    If Not decPDF Is Nothing Then
+                        decPDF.Dispose()
                     End If
 
-                    pdfDoc = Nothing
+                    decPDF = Nothing
                     MyDeleteFile(analyzeFileName)
                 End If
             End If
@@ -777,7 +776,7 @@ Err_ConvertToTiffEx:
         Dim FileStream As System.IO.FileStream
         Dim outReader As PdfTextReader
         Dim doc As PdfTextDocument
-        Dim rtName As String
+        Dim inputFileName As String
         Dim functionName As String
         Dim msg As String
 
@@ -803,7 +802,7 @@ Err_ConvertToTiffEx:
         spl(0) = "::"
 
         errNum = 16
-        rtName = Path.GetFileName(myTempFullPath)
+        inputFileName = Path.GetFileName(myTempFullPath)
         myList = keywordList.Split(spl, StringSplitOptions.RemoveEmptyEntries)
         For ndxKeyword As Integer = myList.GetLowerBound(0) To myList.GetUpperBound(0)
             errNum = 18
@@ -821,7 +820,7 @@ Err_ConvertToTiffEx:
                 Else
                     errNum = 24
                     analyzeRecord = New System.IO.StreamWriter(origTextFileName, True)
-                    analyzeRecord.WriteLine(rtName)
+                    analyzeRecord.WriteLine(inputFileName)
                     analyzeRecord.WriteLine(myKeyword)
                     analyzeRecord.Flush()
                     analyzeRecord.Close()
