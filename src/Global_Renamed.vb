@@ -499,7 +499,7 @@ Err_ConvertToTiffEx:
         Dim inputFileName As String
         Dim inputDocument As Atalasoft.Imaging.Workspace
         Dim analyzeRecord As System.IO.StreamWriter
-        Dim origTextFileName As String
+        Dim keywordFileName As String
         Dim pageImage As AtalaImage
         Dim pageImageCount As Integer
         Dim blur As Atalasoft.Imaging.ImageProcessing.Filters.BlurGaussianCommand
@@ -532,26 +532,26 @@ Err_ConvertToTiffEx:
             errNum = 4
             analyzeFileName = myTempFullPath
             inputDocument = Nothing
-            origTextFileName = ""
+            keywordFileName = ""
 
             If (myTempFullPath.EndsWith(".PDF") Or myTempFullPath.EndsWith(".pdf")) Then
                 ' extract text first
                 errNum = 6
-                origTextFileName = ExtractPDFText(myTempFullPath, itemEntryId, keywordList)
+                keywordFileName = ExtractPDFText(myTempFullPath, itemEntryId, keywordList)
 
-                If origTextFileName = "" Then
+                If keywordFileName = "" Then
                     ' did not have text, do OCR procedure
                 End If
             End If
 
             functionName = "ConvertToText"
-            msg = "ExtractedTextFile: " & origTextFileName
+            msg = "ExtractedTextFile: " & keywordFileName
             WriteToLog(functionName, msg)
 
             ' An empty name from ExtractPDFText means no keyword file was written on that pass: no
             ' text, no match, an existing keyword file or an error. The OCR path runs in every one
             ' of those cases, and for every input that is not a PDF.
-            If origTextFileName = "" Then
+            If keywordFileName = "" Then
                 ' need to load it into an atalasoft workspace to get the page
                 errNum = 1610
                 inputDocument = New Workspace
@@ -683,16 +683,16 @@ Err_ConvertToTiffEx:
                         ' and the loop goes on.
                         If found Then
                             errNum = 88
-                            origTextFileName = System.IO.Path.GetTempPath() & Path.DirectorySeparatorChar & itemEntryId & ".txt"
-                            If My.Computer.FileSystem.FileExists(origTextFileName) Then
+                            keywordFileName = System.IO.Path.GetTempPath() & Path.DirectorySeparatorChar & itemEntryId & ".txt"
+                            If My.Computer.FileSystem.FileExists(keywordFileName) Then
                                 functionName = "ConvertToText"
-                                msg = "Keyword file already exists: " & origTextFileName
+                                msg = "Keyword file already exists: " & keywordFileName
                                 WriteToLog(functionName, msg)
                             Else
                                 errNum = 90
                                 ' This is reached only when the file is absent, so append mode
                                 ' here creates the file.
-                                analyzeRecord = New System.IO.StreamWriter(origTextFileName, True)
+                                analyzeRecord = New System.IO.StreamWriter(keywordFileName, True)
                                 analyzeRecord.WriteLine(inputFileName)
                                 analyzeRecord.WriteLine(myKeyword)
                                 analyzeRecord.Flush()
@@ -701,9 +701,9 @@ Err_ConvertToTiffEx:
                                 analyzeRecord = Nothing
 
                                 functionName = "ConvertToText"
-                                msg = "Writing keyword file: " & origTextFileName
+                                msg = "Writing keyword file: " & keywordFileName
                                 WriteToLog(functionName, msg)
-                                retVal = origTextFileName
+                                retVal = keywordFileName
                                 Exit For
                             End If
                         End If
@@ -764,14 +764,14 @@ Err_ConvertToTiffEx:
     ''' are logged, and the value held so far is returned.
     ''' </summary>
     Private Function ExtractPDFText(ByVal myTempFullPath As String, ByVal itemEntryId As String, ByVal keywordList As String) As String
-        Dim foundKeywordList As String
+        Dim retVal As String
         Dim myList() As String
 
         Dim myKeyword As String
         Dim found As Integer
         Dim errNum As Integer
         Dim analyzeRecord As System.IO.StreamWriter
-        Dim origTextFileName As String
+        Dim keywordFileName As String
         Dim strPDF As String
         Dim FileStream As System.IO.FileStream
         Dim outReader As PdfTextReader
@@ -781,7 +781,7 @@ Err_ConvertToTiffEx:
         Dim msg As String
 
         On Error GoTo Err_ExtractPDFText
-        foundKeywordList = ""
+        retVal = ""
 
         errNum = 2
         functionName = "ExtractPDFText"
@@ -812,14 +812,14 @@ Err_ConvertToTiffEx:
             found = InStr(strPDF, myKeyword, CompareMethod.Text)
             If found Then
                 errNum = 22
-                origTextFileName = Path.GetTempPath() & itemEntryId & ".txt"
-                If My.Computer.FileSystem.FileExists(origTextFileName) Then
+                keywordFileName = Path.GetTempPath() & itemEntryId & ".txt"
+                If My.Computer.FileSystem.FileExists(keywordFileName) Then
                     functionName = "ExtractPDFText"
-                    msg = "Keyword file already exists: " & origTextFileName
+                    msg = "Keyword file already exists: " & keywordFileName
                     WriteToLog(functionName, msg)
                 Else
                     errNum = 24
-                    analyzeRecord = New System.IO.StreamWriter(origTextFileName, True)
+                    analyzeRecord = New System.IO.StreamWriter(keywordFileName, True)
                     analyzeRecord.WriteLine(inputFileName)
                     analyzeRecord.WriteLine(myKeyword)
                     analyzeRecord.Flush()
@@ -828,9 +828,9 @@ Err_ConvertToTiffEx:
                     analyzeRecord = Nothing
 
                     functionName = "ExtractPDFText"
-                    msg = "Writing keyword file: " & origTextFileName
+                    msg = "Writing keyword file: " & keywordFileName
                     WriteToLog(functionName, msg)
-                    foundKeywordList = origTextFileName
+                    retVal = keywordFileName
 
                     Exit For
                 End If
@@ -851,7 +851,7 @@ Err_ConvertToTiffEx:
         doc = Nothing
         FileStream = Nothing
 
-        Return foundKeywordList
+        Return retVal
 Err_ExtractPDFText:
         Dim z As String = "Error occurred at line " & errNum & ".  Reason: " & Err.Description 'Get the last error message
         YSUtil_MsgBox(z, MsgBoxStyle.OkCancel, m_section & ".PrintHelperEx.ExtractPDFText")
@@ -859,7 +859,7 @@ Err_ExtractPDFText:
         If Not FileStream Is Nothing Then
             FileStream.Close()
         End If
-        Return foundKeywordList
+        Return retVal
     End Function
 
     ''' <summary>
@@ -867,7 +867,7 @@ Err_ExtractPDFText:
     ''' PDFFormFieldType.Text). Nothing is searched.
     ''' </summary>
     Private Function ExtractPDFFormText(ByVal myTempFullPath As String, ByVal itemEntryId As String, ByVal keywordList As String) As String
-        Dim foundKeywordList As String = ""
+        Dim retVal As String = ""
 
         Dim myPDFDoc As PDFDocument
         Dim objPDFFrmField As PDFFormTextField
@@ -916,7 +916,7 @@ Err_ExtractPDFText:
             YSUtil_MsgBox(strError, MsgBoxStyle.OkCancel, m_section & ".PrintHelperEx.ExtractPDFFormText")
         End Try
 
-        Return foundKeywordList
+        Return retVal
     End Function
 
     Private Sub ocrEngine_DocumentProgress(ByVal sender As Object, ByVal e As OcrDocumentProgressEventArgs) Handles m_ocrEngine.DocumentProgress
