@@ -390,7 +390,7 @@ Err_FetchPrinterSettings:
     ''' input, e.g. "C:\t\a.pdf" gives "C:\t\a-1.tif", "C:\t\a-2.tif" and "C:\t\a.tif". The result
     ''' path, or "Error" on failure, is stored as SavedTIFFilename.
     ''' </summary>
-    Private Function ConvertToTiffEx(ByVal myTempPDFFullPath As String) As String
+    Private Function ConvertToTiffEx(ByVal myTempFullPath As String) As String
         On Error GoTo Err_ConvertToTiffEx
 
         Dim retVal As String = ""
@@ -399,13 +399,13 @@ Err_FetchPrinterSettings:
         Dim appNameSpace As String = GetSetting("ElnetoSoftware", "ElnetoSoftware", "CurrentProfile", "ElnetoSoftware - Outlook")
         Dim z As Integer
         Dim tiffFileName As String
-        Dim imageSE As AtalaImage
+        Dim pageImage As AtalaImage
         Dim decPDF As PdfDecoder
 
         Dim saveToTIFF As TiffEncoder
         Dim pageName As String
 
-        Dim pdfDoc As Workspace
+        Dim inputDocument As Workspace
         Dim numPages As Integer
         Dim myMessage As String
         Dim functionName As String
@@ -420,50 +420,50 @@ Err_FetchPrinterSettings:
 
         z = 4
         functionName = "ConvertToTiffEx"
-        msg = "Working on: " & myTempPDFFullPath
+        msg = "Working on: " & myTempFullPath
         WriteToLog(functionName, msg)
 
-        pdfDoc = New Workspace
-        pdfDoc.Open(myTempPDFFullPath)
+        inputDocument = New Workspace
+        inputDocument.Open(myTempFullPath)
 
-        numPages = pdfDoc.Images.Count
+        numPages = inputDocument.Images.Count
         functionName = "ConvertToTiffEx"
         msg = "Number of images: " & numPages
         WriteToLog(functionName, msg)
 
         z = 8
-        tiffFileName = Path.ChangeExtension(myTempPDFFullPath, ".tif")
+        tiffFileName = Path.ChangeExtension(myTempFullPath, ".tif")
         saveToTIFF = New Atalasoft.Imaging.Codec.TiffEncoder
         saveToTIFF.Compression = TiffCompression.Lzw
         saveToTIFF.JpegQuality = 100
 
         z = 6
         ' save each page as its own tiff file
-        For pageNum As Integer = 0 To pdfDoc.Images.Count - 1
-            imageSE = pdfDoc.Images.Item(pageNum)
+        For pageNum As Integer = 0 To inputDocument.Images.Count - 1
+            pageImage = inputDocument.Images.Item(pageNum)
 
             ' Only paths ending in "GIF" or "gif" get 100 dpi. Every other page is tagged 300 dpi
             ' before it is saved.
-            If myTempPDFFullPath.EndsWith("GIF") Or _
-               myTempPDFFullPath.EndsWith("gif") Then
-                imageSE.Resolution = New Dpi(100, 100, ResolutionUnit.DotsPerInch)
+            If myTempFullPath.EndsWith("GIF") Or _
+               myTempFullPath.EndsWith("gif") Then
+                pageImage.Resolution = New Dpi(100, 100, ResolutionUnit.DotsPerInch)
             Else
-                imageSE.Resolution = New Dpi(300, 300, ResolutionUnit.DotsPerInch)
+                pageImage.Resolution = New Dpi(300, 300, ResolutionUnit.DotsPerInch)
             End If
 
             pageName = tiffFileName.Replace(".tif", "-" & pageNum + 1 & ".tif")
-            imageSE.Save(pageName, saveToTIFF, Nothing)
+            pageImage.Save(pageName, saveToTIFF, Nothing)
 
             functionName = "ConvertToTiffEx"
             msg = "Saving image " & pageName
             WriteToLog(functionName, msg)
-            imageSE = Nothing
+            pageImage = Nothing
         Next
 
         z = 10
-        pdfDoc.Save(tiffFileName, saveToTIFF)
-        pdfDoc.Dispose()
-        pdfDoc = Nothing
+        inputDocument.Save(tiffFileName, saveToTIFF)
+        inputDocument.Dispose()
+        inputDocument = Nothing
         z = 12
 
         decPDF.Dispose()
