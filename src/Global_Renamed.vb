@@ -57,7 +57,6 @@ Module Global_Renamed
         Dim myKeywordList, myItemEntryId As String
         Dim tmpRequestFullPath As String
         Dim xdDoc As XmlDocument
-        Dim xnItem As XmlNode
         Dim xlPrintQueue As XmlNodeList
         Dim myFileExt As String
 
@@ -119,7 +118,6 @@ Module Global_Renamed
         z = 14
         xlPrintQueue = xdDoc.GetElementsByTagName("FileToPrint")
         If Not xlPrintQueue Is Nothing Then
-            xnItem = xlPrintQueue.Item(0)
             m_fileName = xlPrintQueue.Item(0).InnerText
             ' A value that starts with "CDATA" loses its first six characters and its last one,
             ' e.g. "CDATA[C:\a.pdf]" (15 characters) becomes Mid(s, 7, 8) = "C:\a.pdf".
@@ -168,7 +166,6 @@ Module Global_Renamed
             z = 24
             xlPrintQueue = xdDoc.GetElementsByTagName("KeywordList")
             If Not xlPrintQueue Is Nothing Then
-                xnItem = xlPrintQueue.Item(0)
                 myKeywordList = xlPrintQueue.Item(0).InnerText & ""
                 ' Same stripping as for FileToPrint: six leading characters and the final one are
                 ' dropped.
