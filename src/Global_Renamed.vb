@@ -324,8 +324,8 @@ Err_Main:
         retVal = myPageSettings
         Return retVal
 Err_FetchPageSettings:
-        Dim z As String = "Error occurred at line " & errNum & ".  Reason: " & Err.Description 'Get the last error message
-        YSUtil_MsgBox(z, MsgBoxStyle.OkCancel, m_section & ".FetchPageSettings")
+        Dim myMessage As String = "Error occurred at line " & errNum & ".  Reason: " & Err.Description 'Get the last error message
+        YSUtil_MsgBox(myMessage, MsgBoxStyle.OkCancel, m_section & ".FetchPageSettings")
         Return retVal
     End Function
 
@@ -358,8 +358,8 @@ Err_FetchPageSettings:
         retVal = myPrinterSettings
         Return retVal
 Err_FetchPrinterSettings:
-        Dim z As String = "Error occurred at line " & errNum & ".  Reason: " & Err.Description 'Get the last error message
-        YSUtil_MsgBox(z, MsgBoxStyle.OkCancel, m_section & ".FetchPrinterSettings")
+        Dim myMessage As String = "Error occurred at line " & errNum & ".  Reason: " & Err.Description 'Get the last error message
+        YSUtil_MsgBox(myMessage, MsgBoxStyle.OkCancel, m_section & ".FetchPrinterSettings")
         Return retVal
     End Function
 
@@ -850,8 +850,8 @@ Err_ConvertToTiffEx:
 
         Return retVal
 Err_ExtractPDFText:
-        Dim z As String = "Error occurred at line " & errNum & ".  Reason: " & Err.Description 'Get the last error message
-        YSUtil_MsgBox(z, MsgBoxStyle.OkCancel, m_section & ".PrintHelperEx.ExtractPDFText")
+        Dim myMessage As String = "Error occurred at line " & errNum & ".  Reason: " & Err.Description 'Get the last error message
+        YSUtil_MsgBox(myMessage, MsgBoxStyle.OkCancel, m_section & ".PrintHelperEx.ExtractPDFText")
         Err.Clear() 'Clear the error
         If Not FileStream Is Nothing Then
             FileStream.Close()
